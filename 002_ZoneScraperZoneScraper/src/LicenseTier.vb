@@ -1,0 +1,6 @@
+Public Enum LicenseTier
+    Free
+    Pro
+    Business
+    Enterprise
+End Enum
