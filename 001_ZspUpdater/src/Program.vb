@@ -35,7 +35,7 @@ Module Program
         Try
             ' Extract to a temp folder first
             Dim tempExtract = IO.Path.Combine(IO.Path.GetTempPath(), "ZSP_Update_" & Guid.NewGuid().ToString("N").Substring(0, 8))
-            IO.Compression.ZipFile.ExtractToDirectory(zipPath, tempExtract, True)
+            IO.Compression.ZipFile.ExtractToDirectory(zipPath, tempExtract)
 
             ' Check if zip contains a single subfolder (common packaging pattern)
             ' If so, use that as the source root

@@ -11,9 +11,41 @@ Partial Public Class FormMain
 
 #Region "Data"
 
+    Private Sub LoadSavedMaps()
+    End Sub
+
+    Private Sub CboMaps_SelectedIndexChanged(sender As Object, e As EventArgs)
+    End Sub
+
+    Private Sub SaveCurrentState()
+    End Sub
+
+    Private Sub LoadCategories()
+    End Sub
+
+    Private Function GetEnabledCategories() As List(Of CategoryData)
+        Return New List(Of CategoryData)()
+    End Function
+
+    Private Sub SaveCategoryStates()
+    End Sub
+
 #End Region
 
 #Region "Top Bar Buttons"
+
+    Private Sub BtnSave_Click(sender As Object, e As EventArgs)
+    End Sub
+
+    Private Sub BtnSaveAs_Click(sender As Object, e As EventArgs)
+    End Sub
+
+    Private Sub BtnLang_Click(sender As Object, e As EventArgs)
+    End Sub
+
+    Private Function CheckLicense(feature As String) As Boolean
+        Return False
+    End Function
 
 #End Region
 

@@ -150,7 +150,7 @@ Public Class LicenseService
 
     Private Shared Function GetMachineId() As String
         Dim raw = Environment.MachineName & Environment.UserName & Environment.ProcessorCount.ToString()
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(raw))).Substring(0, 16)
+        Return BitConverter.ToString(SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(raw))).Replace("-", "").Substring(0, 16)
     End Function
 
     ' ── Online API calls ──────────────────────────────────────────────────────

@@ -10,7 +10,6 @@ Module Program
     Sub Main()
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
-        Application.SetHighDpiMode(HighDpiMode.PerMonitorV2)
 
         ' Create the application context with the main form
         AppContext = New ApplicationContext(New ZoneScraper.FormMain())

@@ -1,0 +1,7 @@
+Partial Public Class FormMain
+    Inherits Form
+
+    Private Sub ShowCategoryManager()
+    End Sub
+
+End Class

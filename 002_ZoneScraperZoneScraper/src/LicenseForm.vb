@@ -1,0 +1,4 @@
+Public Class LicenseForm
+    Inherits Form
+
+End Class
