@@ -20,14 +20,46 @@ Partial Public Class FormMain
     Private Sub SaveCurrentState()
     End Sub
 
+    ''' <summary>
+    ''' Rebuilds the categories bar from the database: one box per category, checked as stored.
+    ''' </summary>
     Private Sub LoadCategories()
+        _categories = _db.GetCategories()
+        _suppressEvents = True
+        pnlCatCheckboxes.Controls.Clear()
+        _catCheckboxes.Clear()
+        For Each cat In _categories
+            Dim cb As New CheckBox With {.Text = cat.IconEmoji & " " & cat.LocalizedName, .Checked = cat.IsEnabled, .AutoSize = True, .Font = New Font("Segoe UI", 8), .ForeColor = ColText, .BackColor = Color.Transparent, .Margin = New Padding(2, 0, 2, 0), .Cursor = Cursors.Hand}
+            AddHandler cb.CheckedChanged, Sub(s, ev)
+                                              If Not _suppressEvents Then ApplyFilter()
+                                          End Sub
+            _catCheckboxes(cat.Id) = cb
+            pnlCatCheckboxes.Controls.Add(cb)
+        Next
+        _suppressEvents = False
+
+        Dim hasCats = _categories.Count > 0
+        lblNoCats.Visible = Not hasCats
+        btnCatAll.Visible = hasCats
+        btnCatNone.Visible = hasCats
+        ' The box area grows with its rows up to 110 px and scrolls beyond; the All/None links sit
+        ' under it.
+        Dim boxesH = If(hasCats, Math.Min(110, pnlCatCheckboxes.GetPreferredSize(New Size(pnlCatCheckboxes.Width, 0)).Height), 20)
+        pnlCatCheckboxes.Height = boxesH
+        btnCatAll.Location = New Point(10, 26 + boxesH)
+        btnCatNone.Location = New Point(80, 26 + boxesH)
+        pnlCatsSection.Height = If(hasCats, 46 + boxesH, 50)
     End Sub
 
     Private Function GetEnabledCategories() As List(Of CategoryData)
-        Return New List(Of CategoryData)()
+        Return _categories.Where(Function(c) _catCheckboxes.ContainsKey(c.Id) AndAlso _catCheckboxes(c.Id).Checked).ToList()
     End Function
 
     Private Sub SaveCategoryStates()
+        For Each cat In _categories
+            If _catCheckboxes.ContainsKey(cat.Id) Then cat.IsEnabled = _catCheckboxes(cat.Id).Checked
+        Next
+        _db.SaveCategoryStates(_categories)
     End Sub
 
 #End Region
@@ -43,7 +75,18 @@ Partial Public Class FormMain
     Private Sub BtnLang_Click(sender As Object, e As EventArgs)
     End Sub
 
+    ''' <summary>
+    ''' True when the licence allows the feature; otherwise says so and opens the licence dialog.
+    ''' </summary>
     Private Function CheckLicense(feature As String) As Boolean
+        If LicenseService.HasFeature(feature) Then Return True
+        MessageBox.Show(If(Loc.Language = "fr",
+            "Cette fonction demande une licence valide ou l'essai en cours.",
+            "This feature needs a valid license or an active trial."),
+            "Zone Scraper Pro", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        Dim licDlg As New LicenseForm()
+        licDlg.ShowDialog(Me)
+        Me.Text = "Zone Scraper Pro — " & LicenseService.Current.DisplayTier
         Return False
     End Function
 
