@@ -100,8 +100,6 @@ Public Class LicenseService
     End Sub
 
     Private Shared Sub LoadFromLocalDb()
-        ' A database without a licence row starts from an empty licence, not the one read before.
-        _license = New LicenseInfo()
         Try
             Using cmd = _db.GetConnection().CreateCommand()
                 cmd.CommandText = "SELECT SerialKey, Email, Name, Tier, ExpiresAt, TrialStarted, MachineId FROM License WHERE Id=1"

@@ -12,6 +12,8 @@ Public Module TestApp
         For Each f In {"ZoneScraperPro.db", "ZoneScraperPro.db-wal", "ZoneScraperPro.db-shm"}
             IO.File.Delete(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, f))
         Next
+        ' A new process would start with no licence in memory; LicenseService keeps the last one read.
+        GetType(LicenseService).GetField("_license", Flags).SetValue(Nothing, New LicenseInfo())
     End Sub
 
     ''' <summary>Builds the main form as Program does, on a fresh database unless told otherwise.</summary>
