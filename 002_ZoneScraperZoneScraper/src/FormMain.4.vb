@@ -63,7 +63,7 @@ Partial Public Class FormMain
                 ' Nominatim's usage policy requires an identifying User-Agent and may refuse
                 ' requests without one.
                 http.DefaultRequestHeaders.Add("User-Agent", "ZoneScraperPro/1.0")
-                Dim url = "https://nominatim.openstreetmap.org/search?q=" &
+                Dim url = If(Environment.GetEnvironmentVariable("ZSP_NOMINATIM_URL"), "https://nominatim.openstreetmap.org") & "/search?q=" &
                            Uri.EscapeDataString(cityName) & "&format=json&polygon_geojson=1&limit=1"
                 Dim resp = Await http.GetAsync(url)
                 resp.EnsureSuccessStatusCode()
