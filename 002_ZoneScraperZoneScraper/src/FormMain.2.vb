@@ -11,13 +11,91 @@ Partial Public Class FormMain
 
 #Region "Data"
 
+    ''' <summary>
+    ''' Fills the map box and the saved-maps list, then opens the map used last, or the first one.
+    ''' </summary>
     Private Sub LoadSavedMaps()
+        Dim maps = _db.GetMaps()
+        cboMaps.Items.Clear()
+        pnlSavedMaps.Controls.Clear()
+        For Each m In maps
+            cboMaps.Items.Add(m)
+            Dim map = m
+            Dim row As New Panel With {.Size = New Size(316, 26), .BackColor = ColBg2, .Margin = New Padding(0, 0, 0, 2)}
+            row.Controls.Add(MakeCardBtnFixed(ICO_MAP & " " & m.Name, ColText, 0, 1, 276, Sub() cboMaps.SelectedItem = map))
+            row.Controls.Add(MakeCardBtnFixed(ICO_TRASH, ColRed, 280, 1, 36, Sub() DeleteSavedMap(map)))
+            pnlSavedMaps.Controls.Add(row)
+        Next
+        pnlSavedMaps.Controls.Add(MakeCardBtnFixed(Loc.T("new_map"), ColAccent, 0, 0, 316, AddressOf CreateNewMap))
+
+        If maps.Count = 0 Then
+            _currentMap = Nothing
+            _zones = New List(Of ZoneData)()
+            _allResults.Clear()
+            RefreshZoneCards()
+            RefreshDrawerTabs()
+            ApplyFilter()
+            RedrawAllZonesOnMap()
+            UpdateStatus(Loc.T("create_new_map"))
+            Return
+        End If
+        Dim lastId = _db.GetSetting("last_map_id", "")
+        ' Selecting the map opens it through CboMaps_SelectedIndexChanged.
+        cboMaps.SelectedIndex = Math.Max(0, maps.FindIndex(Function(m) m.Id.ToString() = lastId))
     End Sub
 
+    Private Sub CreateNewMap()
+        Dim name = InputBox(Loc.T("new_map_prompt"), Loc.T("new_map_title"), Loc.TF("new_map_default", cboMaps.Items.Count + 1))
+        If String.IsNullOrWhiteSpace(name) Then Return
+        Dim map = _db.CreateMap(name.Trim())
+        _db.SaveSetting("last_map_id", map.Id.ToString())
+        LoadSavedMaps()
+    End Sub
+
+    Private Sub DeleteSavedMap(map As MapData)
+        If MessageBox.Show(Loc.TF("delete_map_confirm", map.Name), Loc.T("confirm"), MessageBoxButtons.YesNo, MessageBoxIcon.Warning) <> DialogResult.Yes Then Return
+        _db.DeleteMap(map.Id)
+        If _currentMap IsNot Nothing AndAlso _currentMap.Id = map.Id Then _currentMap = Nothing
+        LoadSavedMaps()
+    End Sub
+
+    ''' <summary>
+    ''' Opens the chosen map with its zones and their results, and remembers it as the last map.
+    ''' </summary>
     Private Sub CboMaps_SelectedIndexChanged(sender As Object, e As EventArgs)
+        Dim map = TryCast(cboMaps.SelectedItem, MapData)
+        If map Is Nothing Then Return
+        ' The same map chosen again (the language switch rebuilds the window) keeps its zones in
+        ' memory, unsaved changes included; another map is read from the database.
+        If _currentMap Is Nothing OrElse _currentMap.Id <> map.Id Then
+            _zones = _db.GetZones(map.Id)
+            _activeZoneIndex = -1
+            _drawingZoneIndex = -1
+            _activeDrawerTab = -1
+        End If
+        _currentMap = map
+        _allResults.Clear()
+        _allResults.AddRange(_zones.Where(Function(z) z.Results IsNot Nothing).SelectMany(Function(z) z.Results))
+        _db.SaveSetting("last_map_id", map.Id.ToString())
+        RefreshZoneCards()
+        RefreshDrawerTabs()
+        ApplyFilter()
+        RedrawAllZonesOnMap()
     End Sub
 
+    ''' <summary>
+    ''' Writes the current map's zones in their list order, touches the map and remembers it as the
+    ''' last map. Results are saved where they change, not here.
+    ''' </summary>
     Private Sub SaveCurrentState()
+        If _currentMap Is Nothing Then Return
+        For i = 0 To _zones.Count - 1
+            _zones(i).MapId = _currentMap.Id
+            _zones(i).SortOrder = i
+            _db.SaveZone(_zones(i))
+        Next
+        _db.TouchMap(_currentMap)
+        _db.SaveSetting("last_map_id", _currentMap.Id.ToString())
     End Sub
 
     ''' <summary>
@@ -67,12 +145,50 @@ Partial Public Class FormMain
 #Region "Top Bar Buttons"
 
     Private Sub BtnSave_Click(sender As Object, e As EventArgs)
+        If _currentMap Is Nothing Then Return
+        SaveCurrentState()
+        UpdateStatus(Loc.TF("saved_status", _currentMap.Name))
     End Sub
 
+    ''' <summary>
+    ''' Copies the zones as they are now, with their results, into a new map and opens it.
+    ''' </summary>
     Private Sub BtnSaveAs_Click(sender As Object, e As EventArgs)
+        If _currentMap Is Nothing Then Return
+        Dim name = InputBox(Loc.T("save_as_prompt"), Loc.T("save_as_title"), _currentMap.Name & Loc.T("copy_suffix"))
+        If String.IsNullOrWhiteSpace(name) Then Return
+        Dim copy = _db.CreateMap(name.Trim())
+        For i = 0 To _zones.Count - 1
+            Dim z = _zones(i)
+            Dim nz As New ZoneData With {.MapId = copy.Id, .Name = z.Name, .Color = z.Color, .SortOrder = i, .IsVisible = z.IsVisible, .Coordinates = z.Coordinates, .AreaKm2 = z.AreaKm2}
+            _db.SaveZone(nz)
+            ' The rows are stored under the new zone's Id, and the copy is read back from the
+            ' database when it opens, so they come back with that ZoneId.
+            _db.SaveResultsForZone(nz.Id, z.Results)
+        Next
+        _db.SaveSetting("last_map_id", copy.Id.ToString())
+        LoadSavedMaps()
+        UpdateStatus(Loc.TF("saved_status", copy.Name))
     End Sub
 
+    ''' <summary>
+    ''' Switches between English and French and keeps the choice. Captions are read from Loc when
+    ''' SetupUI builds the controls, so the window builds them again.
+    ''' </summary>
     Private Sub BtnLang_Click(sender As Object, e As EventArgs)
+        Loc.Language = If(Loc.Language = "en", "fr", "en")
+        _db.SaveSetting("language", Loc.Language)
+        ' LoadCategories below reads the checked set back from the database.
+        SaveCategoryStates()
+        For Each c In Me.Controls.Cast(Of Control)().ToList()
+            c.Dispose()
+        Next
+        _isWebViewReady = False
+        ' SetupUI adds this handler again.
+        RemoveHandler Me.Resize, AddressOf FormMain_Resize
+        SetupUI()
+        LoadCategories()
+        LoadSavedMaps()
     End Sub
 
     ''' <summary>
