@@ -25,6 +25,8 @@ Public Module TestApp
     ''' <summary>Closes the form's database as its closing code does, then the form.</summary>
     Public Sub Finish(form As FormMain)
         GetField(Of SQLiteService)(form, "_db")?.Dispose()
+        ' The filter's timer is not one of the form's controls; stopped here, it can't tick into a later test.
+        GetField(Of Timer)(form, "_filterTimer")?.Stop()
         form.Dispose()
     End Sub
 
