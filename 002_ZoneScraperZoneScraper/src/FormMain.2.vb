@@ -107,7 +107,7 @@ Partial Public Class FormMain
         pnlCatCheckboxes.Controls.Clear()
         _catCheckboxes.Clear()
         For Each cat In _categories
-            Dim cb As New CheckBox With {.Text = cat.IconEmoji & " " & cat.LocalizedName, .Checked = cat.IsEnabled, .AutoSize = True, .Font = New Font("Segoe UI", 8), .ForeColor = ColText, .BackColor = Color.Transparent, .Margin = New Padding(2, 0, 2, 0), .Cursor = Cursors.Hand}
+            Dim cb As New CheckBox With {.Text = cat.IconEmoji & " " & cat.LocalizedName, .UseMnemonic = False, .Checked = cat.IsEnabled, .AutoSize = True, .Font = New Font("Segoe UI", 8), .ForeColor = ColText, .BackColor = Color.Transparent, .Margin = New Padding(2, 0, 2, 0), .Cursor = Cursors.Hand}
             AddHandler cb.CheckedChanged, Sub(s, ev)
                                               If Not _suppressEvents Then ApplyFilter()
                                           End Sub

@@ -56,6 +56,9 @@ Partial Public Class FormMain
             If z.Results IsNot Nothing Then _db.SaveResultsForZone(z.Id, z.Results)
         Next
 
+        ' The zone cards and drawer tabs show per-zone counts, which changed too.
+        RefreshZoneCards()
+        RefreshDrawerTabs()
         ApplyFilter()
         RedrawAllZonesOnMap()
         UpdateStatus(Loc.TF("duplicates_found", duplicates.Count))
