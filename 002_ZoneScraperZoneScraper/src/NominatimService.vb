@@ -8,7 +8,7 @@ Imports Newtonsoft.Json.Linq
 ''' the list itself is not changed.
 ''' </summary>
 Public Class NominatimService
-    Private Const NOMINATIM_URL As String = "https://nominatim.geo-sample.example/reverse"
+    Private Shared ReadOnly NOMINATIM_URL As String = If(Environment.GetEnvironmentVariable("ZSP_NOMINATIM_URL"), "https://nominatim.geo-sample.example") & "/reverse"
 
     ''' <summary>
     ''' Fill missing Address fields using Nominatim reverse geocoding.
