@@ -22,6 +22,11 @@ Module Program
         Dim waited = 0
         While waited < 30000
             Dim procs = Process.GetProcessesByName(IO.Path.GetFileNameWithoutExtension(exeName))
+            ' Under Mono the program runs as "mono-sgen", with the exe among its arguments.
+            If procs.Length = 0 AndAlso IO.Directory.Exists("/proc") Then
+                procs = Process.GetProcessesByName("mono-sgen").Where(Function(p) p.Id <> Process.GetCurrentProcess().Id AndAlso
+                    Arguments(p.Id).Any(Function(a) IO.Path.GetFileName(a).Equals(exeName, StringComparison.OrdinalIgnoreCase))).ToArray()
+            End If
             If procs.Length = 0 Then Exit While
             Threading.Thread.Sleep(500)
             waited += 500
@@ -116,4 +121,13 @@ Module Program
             Console.ReadKey()
         End Try
     End Sub
+
+    ''' <summary>The arguments a Linux process was started with; none once it has gone.</summary>
+    Private Function Arguments(id As Integer) As String()
+        Try
+            Return IO.File.ReadAllText($"/proc/{id}/cmdline").Split(ChrW(0))
+        Catch
+            Return {}
+        End Try
+    End Function
 End Module

@@ -142,6 +142,10 @@ Partial Public Class FormMain
         ' Runs on the thread pool and is not awaited, so the form opens without waiting for
         ' the warm-up.
         Task.Run(AddressOf _enrichmentService.WarmUpAsync)
+
+        ' Not awaited, so the window opens at once; the answer comes back on this thread, where its
+        ' message box shows.
+        Dim unused = UpdateService.CheckForUpdates()
     End Sub
 
     Private Sub InitializeComponent()

@@ -190,7 +190,13 @@ Public Class UpdateDownloadForm
                         ' Show in Explorer for manual extraction
                         Dim psi As New ProcessStartInfo("explorer.exe", $"/select,{_tempFile}")
                         psi.UseShellExecute = True
-                        Process.Start(psi)
+                        Try
+                            Process.Start(psi)
+                        Catch ex As ComponentModel.Win32Exception
+                            ' No Explorer (Mono on Linux): say where the zip is instead.
+                            MessageBox.Show(Me, "Please extract manually:" & vbCrLf & _tempFile, "Update Downloaded",
+                                            MessageBoxButtons.OK, MessageBoxIcon.Information)
+                        End Try
                         Close()
                         Return
                     End If
@@ -207,7 +213,11 @@ Public Class UpdateDownloadForm
 
                 Dim psiManual As New ProcessStartInfo("explorer.exe", $"/select,{_tempFile}")
                 psiManual.UseShellExecute = True
-                Process.Start(psiManual)
+                Try
+                    Process.Start(psiManual)
+                Catch ex As ComponentModel.Win32Exception
+                    ' No Explorer (Mono on Linux): the message above gave the path.
+                End Try
                 Close()
             End If
         End If

@@ -4,7 +4,8 @@ Imports Newtonsoft.Json.Linq
 
 Public Class UpdateService
     Public Const CURRENT_VERSION As String = "1.0.0"
-    Private Const VERSION_URL As String = "https://updates.example/api/zsp/version.json"
+    ''' <summary>Read once, from ZSP_UPDATE_URL when it is set.</summary>
+    Private Shared ReadOnly VERSION_URL As String = If(Environment.GetEnvironmentVariable("ZSP_UPDATE_URL"), "https://updates.example/api/zsp/version.json")
     ''' <summary>
     ''' Requests time out after 10 seconds and reach the catch below.
     ''' </summary>

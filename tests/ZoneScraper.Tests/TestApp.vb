@@ -16,6 +16,7 @@ Public Module TestApp
 
     ''' <summary>Builds the main form as Program does, on a fresh database unless told otherwise.</summary>
     Public Function StartForm(Optional fresh As Boolean = True) As FormMain
+        If Environment.GetEnvironmentVariable("ZSP_UPDATE_URL") Is Nothing Then Environment.SetEnvironmentVariable("ZSP_UPDATE_URL", UpdateTests.VersionUrl)
         If fresh Then ResetDatabase()
         Return New FormMain()
     End Function
