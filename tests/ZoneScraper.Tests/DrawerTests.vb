@@ -101,9 +101,9 @@ Public Class DrawerTests
             SetField(form, "_zones", zones)
             SetField(form, "_allResults", zones.SelectMany(Function(z) z.Results).ToList())
 
-            Dim seen = AnswerYes(Sub() CallPrivate(form, "BtnDuplicates_Click", Nothing, EventArgs.Empty))
+            Dim seen = DismissDialogs(Sub() CallPrivate(form, "BtnDuplicates_Click", Nothing, EventArgs.Empty), "Yes")
 
-            Assert.Equal("Duplicate Detection", seen)
+            Assert.StartsWith("Duplicate Detection |", Assert.Single(seen))
             Assert.Equal(2, GetField(Of List(Of PlaceResult))(form, "_allResults").Count)
             Assert.Empty(zones(1).Results)
             Assert.Equal({2, 0}, db.GetZones(map.Id).Select(Function(z) z.Results.Count))
@@ -112,23 +112,4 @@ Public Class DrawerTests
         End Try
     End Sub
 
-    ''' <summary>Runs the action, answering Yes to each modal box with a Yes button; gives back the last one's caption.</summary>
-    Private Shared Function AnswerYes(action As Action) As String
-        Dim seen = ""
-        Dim timer As New Timer With {.Interval = 300}
-        AddHandler timer.Tick, Sub()
-                                   For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(w) w.Modal).ToList()
-                                       Dim yes = f.Controls.OfType(Of Button)().FirstOrDefault(Function(c) c.Text.Replace("&", "") = "Yes")
-                                       seen = f.Text
-                                       If yes IsNot Nothing Then yes.PerformClick() Else f.Close()
-                                   Next
-                               End Sub
-        timer.Start()
-        Try
-            action()
-        Finally
-            timer.Dispose()
-        End Try
-        Return seen
-    End Function
 End Class

@@ -1,20 +1,4 @@
 Public Class MainWindowTests
-    ''' <summary>Runs the action and answers every modal window it opens with its accept button.</summary>
-    Private Shared Sub AcceptDialogs(action As Action)
-        Dim timer As New Timer With {.Interval = 300}
-        AddHandler timer.Tick, Sub()
-                                   For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(w) w.Modal).ToList()
-                                       f.AcceptButton.PerformClick()
-                                   Next
-                               End Sub
-        timer.Start()
-        Try
-            action()
-        Finally
-            timer.Dispose()
-        End Try
-    End Sub
-
     Private Shared Function NewZone(name As String) As ZoneData
         Return New ZoneData With {.Name = name, .Coordinates = New List(Of Tuple(Of Double, Double)) From {Tuple.Create(2.1, 48.5), Tuple.Create(2.2, 48.5), Tuple.Create(2.2, 48.6)}}
     End Function
@@ -50,7 +34,7 @@ Public Class MainWindowTests
             db.SaveZone(zone)
             db.SaveResultsForZone(zone.Id, New List(Of PlaceResult) From {New PlaceResult With {.Name = "A", .Notes = "n"}})
             CallPrivate(form, "LoadSavedMaps")
-            AcceptDialogs(Sub() CallPrivate(form, "BtnSaveAs_Click", Nothing, Nothing))
+            DismissDialogs(Sub() CallPrivate(form, "BtnSaveAs_Click", Nothing, Nothing), "OK")
 
             Dim copy = GetField(Of MapData)(form, "_currentMap")
             Assert.Equal("North (copy)", copy.Name)

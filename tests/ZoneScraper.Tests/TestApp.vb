@@ -43,15 +43,16 @@ Public Module TestApp
         target.GetType().GetField(name, Flags).SetValue(target, value)
     End Sub
 
-    ''' <summary>Runs the action, closing every modal window it opens (message boxes, dialogs);
-    ''' gives back the text of each one closed.</summary>
-    Public Function DismissDialogs(action As Action) As List(Of String)
+    ''' <summary>Runs the action, closing every modal window it opens (message boxes, dialogs), or
+    ''' answering it with the button whose text is answer; gives back the text of each one.</summary>
+    Public Function DismissDialogs(action As Action, Optional answer As String = Nothing) As List(Of String)
         Dim seen As New List(Of String)()
         Dim timer As New Timer With {.Interval = 300}
         AddHandler timer.Tick, Sub()
                                    For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(w) w.Modal).ToList()
                                        seen.Add(f.Text & " | " & String.Join(" | ", f.Controls.Cast(Of Control)().Select(Function(c) c.Text)))
-                                       f.Close()
+                                       Dim btn = f.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = answer)
+                                       If btn IsNot Nothing Then btn.PerformClick() Else f.Close()
                                    Next
                                End Sub
         timer.Start()

@@ -17,22 +17,6 @@ Public Class ZoneTests
         CallPrivate(form, "WebView_MessageReceived", Nothing, New CoreWebView2WebMessageReceivedEventArgs(json))
     End Sub
 
-    ''' <summary>Runs the action, answering Yes to each modal message box it opens.</summary>
-    Private Shared Sub AnswerYes(action As Action)
-        Dim timer As New Timer With {.Interval = 300}
-        AddHandler timer.Tick, Sub()
-                                   For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(w) w.Modal).ToList()
-                                       f.Controls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "Yes").PerformClick()
-                                   Next
-                               End Sub
-        timer.Start()
-        Try
-            action()
-        Finally
-            timer.Dispose()
-        End Try
-    End Sub
-
     Private Shared Function Zones(form As FormMain) As List(Of ZoneData)
         Return GetField(Of List(Of ZoneData))(form, "_zones")
     End Function
@@ -134,7 +118,7 @@ Public Class ZoneTests
             DismissDialogs(Sub() CallPrivate(trash, "OnClick", EventArgs.Empty))
             Assert.Equal(2, Zones(form).Count)
 
-            AnswerYes(Sub() CallPrivate(trash, "OnClick", EventArgs.Empty))
+            DismissDialogs(Sub() CallPrivate(trash, "OnClick", EventArgs.Empty), "Yes")
             Assert.Equal({second}, Zones(form))
             Assert.Equal({second.Id * 10L}, all.Select(Function(p) p.Id))
             Assert.Equal({second.Id}, db.GetZones(map.Id).Select(Function(z) z.Id))
