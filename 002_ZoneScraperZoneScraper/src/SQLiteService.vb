@@ -80,6 +80,13 @@ Public Class SQLiteService
         End Using
     End Sub
 
+    ''' <summary>Runs an INSERT and gives back the new row's Id.</summary>
+    Private Function Insert(sql As String, ParamArray params As Object()) As Integer
+        Using cmd = NewCommand(sql & "; SELECT last_insert_rowid();", params)
+            Return CInt(CLng(cmd.ExecuteScalar()))
+        End Using
+    End Function
+
     Private Shared Function Str(r As SqliteDataReader, name As String) As String
         Dim i = r.GetOrdinal(name)
         Return If(r.IsDBNull(i), "", r.GetString(i))
@@ -119,10 +126,8 @@ Public Class SQLiteService
 
     Public Function CreateMap(name As String) As MapData
         Dim map As New MapData With {.Name = name}
-        Using cmd = NewCommand("INSERT INTO Maps (Name, CreatedAt, UpdatedAt) VALUES (@p0, @p1, @p2); SELECT last_insert_rowid();",
-                               name, map.CreatedAt.ToString("o"), map.UpdatedAt.ToString("o"))
-            map.Id = CInt(CLng(cmd.ExecuteScalar()))
-        End Using
+        map.Id = Insert("INSERT INTO Maps (Name, CreatedAt, UpdatedAt) VALUES (@p0, @p1, @p2)",
+                        name, map.CreatedAt.ToString("o"), map.UpdatedAt.ToString("o"))
         Return map
     End Function
 
@@ -169,10 +174,8 @@ Public Class SQLiteService
     Public Sub SaveZone(zone As ZoneData)
         zone.BuildCoordinatesString()
         If zone.Id = 0 Then
-            Using cmd = NewCommand("INSERT INTO Zones (MapId, Name, Color, SortOrder, IsVisible, Coordinates, AreaKm2) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6); SELECT last_insert_rowid();",
-                                   zone.MapId, zone.Name, zone.Color, zone.SortOrder, If(zone.IsVisible, 1, 0), zone.CoordinatesString, zone.AreaKm2)
-                zone.Id = CInt(CLng(cmd.ExecuteScalar()))
-            End Using
+            zone.Id = Insert("INSERT INTO Zones (MapId, Name, Color, SortOrder, IsVisible, Coordinates, AreaKm2) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6)",
+                             zone.MapId, zone.Name, zone.Color, zone.SortOrder, If(zone.IsVisible, 1, 0), zone.CoordinatesString, zone.AreaKm2)
         Else
             Execute("UPDATE Zones SET MapId=@p0, Name=@p1, Color=@p2, SortOrder=@p3, IsVisible=@p4, Coordinates=@p5, AreaKm2=@p6 WHERE Id=@p7",
                     zone.MapId, zone.Name, zone.Color, zone.SortOrder, If(zone.IsVisible, 1, 0), zone.CoordinatesString, zone.AreaKm2, zone.Id)
@@ -243,10 +246,8 @@ Public Class SQLiteService
 
     ''' <summary>Stores a new category and gives it its Id.</summary>
     Public Sub AddCategory(cat As CategoryData)
-        Using cmd = NewCommand("INSERT INTO Categories (Name, OsmTag, Color, Icon, SortOrder, IsEnabled) VALUES (@p0, @p1, @p2, @p3, @p4, @p5); SELECT last_insert_rowid();",
-                               cat.Name, cat.OsmTag, cat.Color, cat.Icon, cat.SortOrder, If(cat.IsEnabled, 1, 0))
-            cat.Id = CInt(CLng(cmd.ExecuteScalar()))
-        End Using
+        cat.Id = Insert("INSERT INTO Categories (Name, OsmTag, Color, Icon, SortOrder, IsEnabled) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)",
+                        cat.Name, cat.OsmTag, cat.Color, cat.Icon, cat.SortOrder, If(cat.IsEnabled, 1, 0))
     End Sub
 
     Public Sub DeleteCategory(categoryId As Integer)
