@@ -15,4 +15,4 @@ export ZSP_OVERPASS_URLS="http://127.0.0.1:$PORT/api/interpreter"
 export ZSP_NOMINATIM_URL="http://127.0.0.1:$PORT"
 export ZSP_UPDATE_URL="http://127.0.0.1:$PORT/version.json"
 APP=002_ZoneScraperZoneScraper/src/bin/Debug/net48/ZoneScraper.exe
-if [ -n "${DISPLAY:-}" ]; then mono "$APP"; else xvfb-run -a -s "-screen 0 1600x1000x24" mono "$APP"; fi
+if [ -n "${DISPLAY:-}" ]; then mono "$APP"; else xvfb-run -a -s "-ac -screen 0 1600x1000x24" mono "$APP"; fi
