@@ -87,6 +87,19 @@ Public Class SQLiteService
         End Using
     End Function
 
+    ''' <summary>Runs a SELECT and reads each row with read.</summary>
+    Private Function Query(Of T)(sql As String, read As Func(Of SqliteDataReader, T), ParamArray params As Object()) As List(Of T)
+        Dim rows As New List(Of T)()
+        Using cmd = NewCommand(sql, params)
+            Using r = cmd.ExecuteReader()
+                While r.Read()
+                    rows.Add(read(r))
+                End While
+            End Using
+        End Using
+        Return rows
+    End Function
+
     Private Shared Function Str(r As SqliteDataReader, name As String) As String
         Dim i = r.GetOrdinal(name)
         Return If(r.IsDBNull(i), "", r.GetString(i))
@@ -108,20 +121,13 @@ Public Class SQLiteService
     ' ── Maps ──────────────────────────────────────────────────────────────────
 
     Public Function GetMaps() As List(Of MapData)
-        Dim maps As New List(Of MapData)()
-        Using cmd = NewCommand("SELECT Id, Name, CreatedAt, UpdatedAt FROM Maps ORDER BY Id")
-            Using r = cmd.ExecuteReader()
-                While r.Read()
-                    maps.Add(New MapData With {
+        Return Query("SELECT Id, Name, CreatedAt, UpdatedAt FROM Maps ORDER BY Id",
+                     Function(r) New MapData With {
                         .Id = r.GetInt32(0),
                         .Name = r.GetString(1),
                         .CreatedAt = Date.Parse(r.GetString(2), Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.RoundtripKind),
                         .UpdatedAt = Date.Parse(r.GetString(3), Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.RoundtripKind)
-                    })
-                End While
-            End Using
-        End Using
-        Return maps
+                     })
     End Function
 
     Public Function CreateMap(name As String) As MapData
@@ -145,11 +151,8 @@ Public Class SQLiteService
 
     ''' <summary>The map's zones in SortOrder, with their polygon parsed and their results loaded.</summary>
     Public Function GetZones(mapId As Integer) As List(Of ZoneData)
-        Dim zones As New List(Of ZoneData)()
-        Using cmd = NewCommand("SELECT Id, MapId, Name, Color, SortOrder, IsVisible, Coordinates, AreaKm2 FROM Zones WHERE MapId=@p0 ORDER BY SortOrder, Id", mapId)
-            Using r = cmd.ExecuteReader()
-                While r.Read()
-                    Dim z As New ZoneData With {
+        Dim zones = Query("SELECT Id, MapId, Name, Color, SortOrder, IsVisible, Coordinates, AreaKm2 FROM Zones WHERE MapId=@p0 ORDER BY SortOrder, Id",
+                          Function(r) New ZoneData With {
                         .Id = r.GetInt32(0),
                         .MapId = r.GetInt32(1),
                         .Name = r.GetString(2),
@@ -158,13 +161,9 @@ Public Class SQLiteService
                         .IsVisible = r.GetInt32(5) <> 0,
                         .CoordinatesString = r.GetString(6),
                         .AreaKm2 = r.GetDouble(7)
-                    }
-                    z.ParseCoordinatesString()
-                    zones.Add(z)
-                End While
-            End Using
-        End Using
+                    }, mapId)
         For Each z In zones
+            z.ParseCoordinatesString()
             z.Results = GetResultsForZone(z.Id)
         Next
         Return zones
@@ -190,11 +189,8 @@ Public Class SQLiteService
     ' ── Results ───────────────────────────────────────────────────────────────
 
     Private Function GetResultsForZone(zoneId As Integer) As List(Of PlaceResult)
-        Dim results As New List(Of PlaceResult)()
-        Using cmd = NewCommand("SELECT * FROM Results WHERE ZoneId=@p0 ORDER BY RowId", zoneId)
-            Using r = cmd.ExecuteReader()
-                While r.Read()
-                    results.Add(New PlaceResult With {
+        Return Query("SELECT * FROM Results WHERE ZoneId=@p0 ORDER BY RowId",
+                     Function(r) New PlaceResult With {
                         .Id = r.GetInt64(r.GetOrdinal("Id")),
                         .ZoneId = zoneId,
                         .Name = Str(r, "Name"), .Category = Str(r, "Category"), .CategoryDisplay = Str(r, "CategoryDisplay"),
@@ -205,11 +201,7 @@ Public Class SQLiteService
                         .OpeningHours = Str(r, "OpeningHours"), .Brand = Str(r, "Brand"), .Operator = Str(r, "Operator"),
                         .Notes = Str(r, "Notes"), .Status = Str(r, "Status"),
                         .ZoneName = Str(r, "ZoneName"), .ZoneColor = Str(r, "ZoneColor")
-                    })
-                End While
-            End Using
-        End Using
-        Return results
+                     }, zoneId)
     End Function
 
     ''' <summary>Replaces the zone's results with the list; Nothing changes nothing.</summary>
@@ -230,18 +222,11 @@ Public Class SQLiteService
     ' ── Categories ────────────────────────────────────────────────────────────
 
     Public Function GetCategories() As List(Of CategoryData)
-        Dim cats As New List(Of CategoryData)()
-        Using cmd = NewCommand("SELECT Id, Name, OsmTag, Color, Icon, SortOrder, IsEnabled FROM Categories ORDER BY SortOrder, Id")
-            Using r = cmd.ExecuteReader()
-                While r.Read()
-                    cats.Add(New CategoryData With {
+        Return Query("SELECT Id, Name, OsmTag, Color, Icon, SortOrder, IsEnabled FROM Categories ORDER BY SortOrder, Id",
+                     Function(r) New CategoryData With {
                         .Id = r.GetInt32(0), .Name = r.GetString(1), .OsmTag = r.GetString(2), .Color = r.GetString(3),
                         .Icon = r.GetString(4), .SortOrder = r.GetInt32(5), .IsEnabled = r.GetInt32(6) <> 0
-                    })
-                End While
-            End Using
-        End Using
-        Return cats
+                     })
     End Function
 
     ''' <summary>Stores a new category and gives it its Id.</summary>
