@@ -1,6 +1,7 @@
 #!/usr/bin/env bash
 # Starts the local OSM/update server from stubs/ and the main program under Mono, pointed at that server.
 # Usage: ./start.sh [<offeredVersion> <updateFolder>]   (the two arguments offer an update, see the README)
+# Its standard input goes on to the program: one line per message of the map page (see the README).
 set -euo pipefail
 cd "$(dirname "$0")"
 PORT="${ZSP_PORT:-8765}"

@@ -118,6 +118,7 @@ Partial Public Class FormMain
 
         Dim hasCats = _categories.Count > 0
         lblNoCats.Visible = Not hasCats
+        pnlCatCheckboxes.Visible = hasCats
         btnCatAll.Visible = hasCats
         btnCatNone.Visible = hasCats
         ' The box area grows with its rows up to 110 px and scrolls beyond; the All/None links sit

@@ -1,6 +1,7 @@
 ' Stand-in for the Microsoft.Web.WebView2 browser control, which can't run under Mono (see the README).
 ' It holds only the members that the program calls. No page runs: NavigateToString raises
 ' NavigationCompleted, and ExecuteScriptAsync writes the script it got to standard output and completes.
+' Each line of standard input is taken as one message the page posts (its JSON), raised as WebMessageReceived.
 Imports System.Threading
 
 Namespace Microsoft.Web.WebView2.Core
@@ -53,11 +54,35 @@ Namespace Microsoft.Web.WebView2.Core
         Public ReadOnly Property Settings As New CoreWebView2Settings()
         Public Event NavigationCompleted As EventHandler(Of CoreWebView2NavigationCompletedEventArgs)
         Public Event WebMessageReceived As EventHandler(Of CoreWebView2WebMessageReceivedEventArgs)
+        Private Shared _last As CoreWebView2
+        Private Shared _reader As Thread
+        Private _ctx As SynchronizationContext
 
         ''' <summary>Completes the navigation later on the caller's thread, as the real control does.</summary>
         Public Sub NavigateToString(htmlContent As String)
-            Dim ctx = If(SynchronizationContext.Current, New SynchronizationContext())
-            ctx.Post(Sub(state) RaiseEvent NavigationCompleted(Me, New CoreWebView2NavigationCompletedEventArgs()), Nothing)
+            _ctx = If(SynchronizationContext.Current, New SynchronizationContext())
+            _ctx.Post(Sub(state) RaiseEvent NavigationCompleted(Me, New CoreWebView2NavigationCompletedEventArgs()), Nothing)
+            _last = Me
+            If _reader Is Nothing Then
+                _reader = New Thread(AddressOf ReadMessages) With {.IsBackground = True}
+                _reader.Start()
+            End If
+        End Sub
+
+        ''' <summary>Hands each non-blank line of standard input to the control that navigated last, on its thread.</summary>
+        Private Shared Sub ReadMessages()
+            Using input As New IO.StreamReader(Console.OpenStandardInput())
+                Dim line = input.ReadLine()
+                While line IsNot Nothing
+                    Dim view = _last, json = line.Trim()
+                    If json <> "" Then view._ctx.Post(Sub(state) view.Receive(json), Nothing)
+                    line = input.ReadLine()
+                End While
+            End Using
+        End Sub
+
+        Private Sub Receive(json As String)
+            RaiseEvent WebMessageReceived(Me, New CoreWebView2WebMessageReceivedEventArgs(json))
         End Sub
 
         Public Function ExecuteScriptAsync(javaScript As String) As Task(Of String)
