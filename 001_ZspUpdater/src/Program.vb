@@ -52,6 +52,7 @@ Module Program
 
             ' Now copy files from source to target
             Dim copiedCount = 0
+            Dim skippedCount = 0
             Dim protectedFiles As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
                 "ZoneScraperPro.db",
                 "ZoneScraperPro.db-wal",
@@ -84,6 +85,7 @@ Module Program
                 Catch ex As Exception
                     ' File might still be locked - skip and continue
                     Console.WriteLine($"  SKIP: {relPath} ({ex.Message})")
+                    skippedCount += 1
                 End Try
             Next
 
@@ -92,6 +94,9 @@ Module Program
                 IO.Directory.Delete(tempExtract, True)
             Catch
             End Try
+
+            ' A skipped file leaves the update unfinished: the zip stays for another run.
+            If skippedCount > 0 Then Throw New IO.IOException($"{skippedCount} files could not be updated. The update stays in {zipPath}")
 
             ' Also try to delete the zip
             Try

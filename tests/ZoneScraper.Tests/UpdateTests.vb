@@ -116,6 +116,29 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
+    Public Sub TheUpdaterKeepsTheZipWhenAFileCantBeCopied()
+        Dim work = Path.Combine(Path.GetTempPath(), "UpdateTests_" & Guid.NewGuid().ToString("N"))
+        Dim top = Path.Combine(work, "src")
+        Dim app = Path.Combine(work, "app")
+        Directory.CreateDirectory(top)
+        Directory.CreateDirectory(app)
+        File.WriteAllText(Path.Combine(top, "helper"), "new")
+        Dim zip = Path.Combine(work, "update.zip")
+        ZipFile.CreateFromDirectory(top, zip)
+        ' The file of a program that still runs can't be replaced.
+        File.Copy("/bin/sleep", Path.Combine(app, "helper"))
+        Dim running = Process.Start(New ProcessStartInfo(Path.Combine(app, "helper"), "30") With {.UseShellExecute = False})
+        Try
+            Assert.Contains(vbLf & "ERROR: 1 files could not be updated.", RunUpdater(zip, app, "NotThere.exe"))
+            Assert.True(File.Exists(zip))
+        Finally
+            running.Kill()
+            running.WaitForExit()
+            Directory.Delete(work, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TheUpdaterReportsADamagedZip()
         Dim zip = Path.GetTempFileName()
         File.WriteAllText(zip, "not a zip")
