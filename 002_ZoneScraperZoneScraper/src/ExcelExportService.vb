@@ -19,17 +19,19 @@ Public Class ExcelExportService
                               Loc.TF("excel_all_places", mapName))
 
             ' --- One sheet per zone ---
+            Dim summaryName = Loc.T("excel_summary")
             For Each zone In zones
                 ' Zones with no places get no sheet but still get a row of zeros in the
                 ' Summary.
                 Dim zamPlaces = results.Where(Function(r) r.ZoneId = zone.Id).ToList()
                 If zamPlaces.Count > 0 Then
-                    ' A second zone or category whose cleaned name matches an existing sheet,
-                    ' including one made equal by the 31-character cut, gets no sheet of its
-                    ' own. Its places still appear in All Results and in the Summary counts.
+                    ' A second zone or category whose cleaned name matches an existing sheet or
+                    ' the Summary, in any letter case (as Excel compares sheet names), including
+                    ' one made equal by the 31-character cut, gets no sheet of its own. Its
+                    ' places still appear in All Results and in the Summary counts.
                     Dim sheetName = SanitizeSheetName(zone.Name)
                     ' Handle duplicate sheet names
-                    If Not workbook.Worksheets.Any(Function(ws) ws.Name = sheetName) Then
+                    If Not workbook.Worksheets.Contains(sheetName) AndAlso Not sheetName.Equals(summaryName, StringComparison.OrdinalIgnoreCase) Then
                         WriteResultsSheet(workbook.Worksheets.Add(sheetName), zamPlaces, categories, zone.Name)
                     End If
                 End If
@@ -44,14 +46,14 @@ Public Class ExcelExportService
                     ' sharing a display text yield only one category sheet.
                     Dim displayName = catReults.First().CategoryDisplay
                     Dim sheetName = SanitizeSheetName(displayName)
-                    If Not workbook.Worksheets.Any(Function(ws) ws.Name = sheetName) Then
+                    If Not workbook.Worksheets.Contains(sheetName) AndAlso Not sheetName.Equals(summaryName, StringComparison.OrdinalIgnoreCase) Then
                         WriteResultsSheet(workbook.Worksheets.Add(sheetName), catReults, categories, displayName)
                     End If
                 End If
             Next
 
             ' --- Last Sheet: Summary ---
-            WriteSummarySheet(workbook.Worksheets.Add(Loc.T("excel_summary")), results, zones, categories, mapName)
+            WriteSummarySheet(workbook.Worksheets.Add(summaryName), results, zones, categories, mapName)
 
             ' Sheets keep the order they were added, so the Summary is always the last tab.
             ' Saving happens inside the Using block, before the workbook is disposed.

@@ -176,13 +176,12 @@ Partial Public Class FormMain
         ' token source.
         _searchCts?.Cancel()
         _searchCts = New System.Threading.CancellationTokenSource()
+        Dim searchCts = _searchCts
         Dim token = _searchCts.Token
         btnSearchAll.Enabled = False
         ShowLoading(True, Loc.T("searching"))
 
         Try
-            ' The global list is rebuilt only from the zones searched in this run.
-            _allResults.Clear()
             For i = 0 To zonesWithPolygon.Count - 1
                 Dim zone = zonesWithPolygon(i)
                 ' Cancellation is checked between zones. Zones finished earlier have already been
@@ -213,6 +212,9 @@ Partial Public Class FormMain
                     result.ZoneColor = zone.Color
                 Next
 
+                ' Each zone's places replace its own in the global list, so a cancelled or
+                ' failed run keeps the previous places of the zones it did not reach.
+                _allResults.RemoveAll(Function(p) p.ZoneId = zone.Id)
                 zone.Results = results
                 _db.SaveResultsForZone(zone.Id, results)
                 _allResults.AddRange(results)
@@ -238,8 +240,11 @@ Partial Public Class FormMain
             MessageBox.Show(Loc.T("error") & ": " & ex.Message)
             UpdateStatus(Loc.T("error") & ": " & ex.Message)
         Finally
-            ShowLoading(False, "")
-            btnSearchAll.Enabled = True
+            ' A search cancelled by a newer one leaves the loader and the button to that one.
+            If _searchCts Is searchCts Then
+                ShowLoading(False, "")
+                btnSearchAll.Enabled = True
+            End If
         End Try
     End Sub
 
@@ -260,6 +265,7 @@ Partial Public Class FormMain
 
         _searchCts?.Cancel()
         _searchCts = New System.Threading.CancellationTokenSource()
+        Dim searchCts = _searchCts
         Dim token = _searchCts.Token
         btnSearchAll.Enabled = False
         ShowLoading(True, zone.Name & "...")
@@ -303,8 +309,11 @@ Partial Public Class FormMain
         Catch ex As Exception
             MessageBox.Show(Loc.T("error") & ": " & ex.Message)
         Finally
-            ShowLoading(False, "")
-            btnSearchAll.Enabled = True
+            ' A search cancelled by a newer one leaves the loader and the button to that one.
+            If _searchCts Is searchCts Then
+                ShowLoading(False, "")
+                btnSearchAll.Enabled = True
+            End If
         End Try
     End Sub
 

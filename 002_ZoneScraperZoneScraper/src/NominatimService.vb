@@ -110,9 +110,9 @@ Public Class NominatimService
                     End If
                 End If
             End If
-        Catch ex As OperationCanceledException
+        Catch ex As OperationCanceledException When cancellationToken.IsCancellationRequested
             ' Rethrown so that cancellation stops Task.WhenAll and the whole fill, instead of
-            ' being swallowed like other errors.
+            ' being swallowed like other errors. A request that timed out is one failed geocode.
             Throw
         Catch
             ' One failed geocode shouldn't block export.

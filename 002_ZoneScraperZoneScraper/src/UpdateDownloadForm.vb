@@ -262,6 +262,8 @@ Public Class UpdateDownloadForm
                             Do
                                 ' Check cancellation between reads
                                 If _cancelled Then
+                                    ' Closed first: the file is open for writing and can't be deleted until then.
+                                    fileStream.Close()
                                     Try : File.Delete(_tempFile) : Catch : End Try
                                     Return
                                 End If

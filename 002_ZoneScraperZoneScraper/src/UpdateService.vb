@@ -43,7 +43,7 @@ Public Class UpdateService
 
                 Dim msg = $"Zone Scraper Pro v{remoteVersion} is available!" & vbCrLf & vbCrLf &
                           $"Installed: v{CURRENT_VERSION}" & vbCrLf & vbCrLf &
-                          $"{If(notes.Length > 0, notes.Replace("\n", vbCrLf) & vbCrLf & vbCrLf, "")}Download and install now?"
+                          $"{If(notes.Length > 0, notes.Replace(vbLf, vbCrLf) & vbCrLf & vbCrLf, "")}Download and install now?"
 
                 If MessageBox.Show(msg, "Update Available",
                     MessageBoxButtons.YesNo, MessageBoxIcon.Information) = DialogResult.Yes Then

@@ -68,6 +68,16 @@ Public Class DrawerTests
                 Assert.Equal({"B", "1", "0", "1"}, s.Row(5).Cells(1, 4).Select(Function(c) c.GetString()))
                 Assert.Equal({"TOTAL", "3", "0", "3"}, s.Row(6).Cells(1, 4).Select(Function(c) c.GetString()))
             End Using
+
+            ' Sheet names match in any letter case, and the Summary's name is kept for the Summary.
+            Dim zones = GetField(Of List(Of ZoneData))(form, "_zones")
+            zones(0).Name = "cafe"
+            zones(1).Name = "Summary"
+            ExcelExportService.ExportToExcel(GetField(Of List(Of PlaceResult))(form, "_filteredResults"), zones,
+                                             GetField(Of List(Of CategoryData))(form, "_categories"), "M", file)
+            Using wb As New XLWorkbook(file)
+                Assert.Equal({"All Results", "cafe", "Summary"}, wb.Worksheets.Select(Function(w) w.Name))
+            End Using
         Finally
             Finish(form)
             IO.File.Delete(file)

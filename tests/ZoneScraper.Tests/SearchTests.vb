@@ -89,6 +89,69 @@ Public Class SearchTests
     End Sub
 
     <Fact>
+    Public Sub ARestartedThenCancelledSearchKeepsTheZonesItDidNotReach()
+        Dim form = StartForm()
+        Try
+            Dim db = GetField(Of SQLiteService)(form, "_db")
+            Categories().ForEach(AddressOf db.AddCategory)
+            CallPrivate(form, "LoadCategories")
+            Dim map = db.CreateMap("Test")
+            SetField(form, "_currentMap", map)
+            Dim a As New ZoneData With {.MapId = map.Id, .Name = "A", .Coordinates = Maplewick}
+            Dim b As New ZoneData With {.MapId = map.Id, .Name = "B", .Coordinates = Maplewick, .SortOrder = 1}
+            db.SaveZone(a) : db.SaveZone(b)
+            Dim old As New PlaceResult With {.Id = 1, .Name = "Old", .ZoneId = b.Id}
+            b.Results = New List(Of PlaceResult) From {old}
+            SetField(form, "_zones", New List(Of ZoneData) From {a, b})
+            SetField(form, "_allResults", New List(Of PlaceResult) From {old})
+
+            Dim btn = GetField(Of Button)(form, "btnSearchAll")
+            Dim pump = Sub(done As Func(Of Boolean))
+                           Dim deadline = DateTime.Now.AddSeconds(30)
+                           While Not done() AndAlso DateTime.Now < deadline
+                               Application.DoEvents()
+                               Thread.Sleep(10)
+                           End While
+                       End Sub
+            Dim enabledEarly = False
+            Assert.Empty(DismissDialogs(Sub()
+                                            ' The second search cancels the first, whose end leaves the button to it.
+                                            CallPrivate(form, "BtnSearchAll_Click", Nothing, EventArgs.Empty)
+                                            CallPrivate(form, "BtnSearchAll_Click", Nothing, EventArgs.Empty)
+                                            pump(Function()
+                                                     enabledEarly = enabledEarly OrElse btn.Enabled
+                                                     Return a.Results.Count > 0
+                                                 End Function)
+                                            ' Cancelled after zone A, before zone B.
+                                            GetField(Of CancellationTokenSource)(form, "_searchCts").Cancel()
+                                            pump(Function() btn.Enabled)
+                                        End Sub))
+
+            Assert.False(enabledEarly)
+            Assert.Equal(a.Results.Concat({old}), GetField(Of List(Of PlaceResult))(form, "_allResults").OrderBy(Function(p) p.ZoneId))
+        Finally
+            Finish(form)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AReverseGeocodeThatTimesOutLeavesThePlaceAsItIs()
+        ' A server that takes the connection and never answers: the client gives up after 30 s.
+        Dim silent As New TcpListener(IPAddress.Loopback, 0)
+        silent.Start()
+        Dim url = GetField(Of String)(New NominatimService(), "NOMINATIM_URL")
+        SetField(New NominatimService(), "NOMINATIM_URL", $"http://127.0.0.1:{CType(silent.LocalEndpoint, IPEndPoint).Port}/reverse")
+        Try
+            Dim place As New PlaceResult With {.Latitude = 46.1, .Longitude = -72.3}
+            Task.Run(Function() New NominatimService().FillMissingAddressesAsync(New List(Of PlaceResult) From {place})).Wait()
+            Assert.Equal("", place.Address)
+        Finally
+            SetField(New NominatimService(), "NOMINATIM_URL", url)
+            silent.Stop()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub OverpassTriesTheNextServerAndNamesEveryFailureWhenAllFail()
         Dim closed = $"http://127.0.0.1:{OsmServerFixture.FreePort()}/api/interpreter", missing = Base & "none"
         Dim search = Function() Task.Run(Function() New OverpassService().SearchInPolygonAsync(Maplewick, Categories(), CancellationToken.None)).GetAwaiter().GetResult()
