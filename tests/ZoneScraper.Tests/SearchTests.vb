@@ -89,7 +89,7 @@ Public Class SearchTests
     End Sub
 
     <Fact>
-    Public Sub ARestartedThenCancelledSearchKeepsTheZonesItDidNotReach()
+    Public Sub ASearchCancelledByAZoneSearchKeepsTheOtherZonesPlaces()
         Dim form = StartForm()
         Try
             Dim db = GetField(Of SQLiteService)(form, "_db")
@@ -106,28 +106,19 @@ Public Class SearchTests
             SetField(form, "_allResults", New List(Of PlaceResult) From {old})
 
             Dim btn = GetField(Of Button)(form, "btnSearchAll")
-            Dim pump = Sub(done As Func(Of Boolean))
-                           Dim deadline = DateTime.Now.AddSeconds(30)
-                           While Not done() AndAlso DateTime.Now < deadline
-                               Application.DoEvents()
-                               Thread.Sleep(10)
-                           End While
-                       End Sub
-            Dim enabledEarly = False
             Assert.Empty(DismissDialogs(Sub()
-                                            ' The second search cancels the first, whose end leaves the button to it.
+                                            ' The zone card's search cancels the search of all zones, whose end
+                                            ' leaves the button to it.
                                             CallPrivate(form, "BtnSearchAll_Click", Nothing, EventArgs.Empty)
-                                            CallPrivate(form, "BtnSearchAll_Click", Nothing, EventArgs.Empty)
-                                            pump(Function()
-                                                     enabledEarly = enabledEarly OrElse btn.Enabled
-                                                     Return a.Results.Count > 0
-                                                 End Function)
-                                            ' Cancelled after zone A, before zone B.
-                                            GetField(Of CancellationTokenSource)(form, "_searchCts").Cancel()
-                                            pump(Function() btn.Enabled)
+                                            CallPrivate(form, "SearchSingleZone", 0)
+                                            Dim deadline = DateTime.Now.AddSeconds(30)
+                                            While Not btn.Enabled AndAlso DateTime.Now < deadline
+                                                Application.DoEvents()
+                                                Thread.Sleep(10)
+                                            End While
                                         End Sub))
 
-            Assert.False(enabledEarly)
+            Assert.NotEmpty(a.Results)
             Assert.Equal(a.Results.Concat({old}), GetField(Of List(Of PlaceResult))(form, "_allResults").OrderBy(Function(p) p.ZoneId))
         Finally
             Finish(form)
