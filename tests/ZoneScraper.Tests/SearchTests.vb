@@ -48,28 +48,38 @@ Public Class SearchTests
             New CategoryData With {.Name = "Restaurants", .OsmTag = "amenity=restaurant", .Color = "#f59e0b"}}
     End Function
 
+    ''' <summary>The test categories in the database and the bar, and a new current map.</summary>
+    Private Shared Function NewMap(form As FormMain, db As SQLiteService) As MapData
+        Categories().ForEach(AddressOf db.AddCategory)
+        CallPrivate(form, "LoadCategories")
+        NewMap = db.CreateMap("Test")
+        SetField(form, "_currentMap", NewMap)
+    End Function
+
+    ''' <summary>Starts the search, answering no dialog, and waits until the search button is enabled again.</summary>
+    Private Shared Sub Search(form As FormMain, start As Action)
+        Dim btn = GetField(Of Button)(form, "btnSearchAll")
+        Assert.Empty(DismissDialogs(Sub()
+                                        start()
+                                        Dim deadline = DateTime.Now.AddSeconds(30)
+                                        While Not btn.Enabled AndAlso DateTime.Now < deadline
+                                            Application.DoEvents()
+                                            Thread.Sleep(10)
+                                        End While
+                                    End Sub))
+    End Sub
+
     <Fact>
     Public Sub SearchAllZonesKeepsThePlacesInsideWithAddressesAndContacts()
         Dim form = StartForm()
         Try
             Dim db = GetField(Of SQLiteService)(form, "_db")
-            Categories().ForEach(AddressOf db.AddCategory)
-            CallPrivate(form, "LoadCategories")
-            Dim map = db.CreateMap("Test")
-            SetField(form, "_currentMap", map)
+            Dim map = NewMap(form, db)
             Dim zone As New ZoneData With {.MapId = map.Id, .Name = "Maplewick", .Coordinates = Maplewick}
             db.SaveZone(zone)
             GetField(Of List(Of ZoneData))(form, "_zones").Add(zone)
 
-            Dim btn = GetField(Of Button)(form, "btnSearchAll")
-            Assert.Empty(DismissDialogs(Sub()
-                                            CallPrivate(form, "BtnSearchAll_Click", Nothing, EventArgs.Empty)
-                                            Dim deadline = DateTime.Now.AddSeconds(30)
-                                            While Not btn.Enabled AndAlso DateTime.Now < deadline
-                                                Application.DoEvents()
-                                                Thread.Sleep(10)
-                                            End While
-                                        End Sub))
+            Search(form, Sub() CallPrivate(form, "BtnSearchAll_Click", Nothing, EventArgs.Empty))
 
             ' 1001 keeps its own phone; 1002 and 2002 get an address from /reverse and contacts from
             ' their sites; 1010 has no address within reach; outside the outline: 1007, 1008.
@@ -93,10 +103,7 @@ Public Class SearchTests
         Dim form = StartForm()
         Try
             Dim db = GetField(Of SQLiteService)(form, "_db")
-            Categories().ForEach(AddressOf db.AddCategory)
-            CallPrivate(form, "LoadCategories")
-            Dim map = db.CreateMap("Test")
-            SetField(form, "_currentMap", map)
+            Dim map = NewMap(form, db)
             Dim a As New ZoneData With {.MapId = map.Id, .Name = "A", .Coordinates = Maplewick}
             Dim b As New ZoneData With {.MapId = map.Id, .Name = "B", .Coordinates = Maplewick, .SortOrder = 1}
             db.SaveZone(a) : db.SaveZone(b)
@@ -105,18 +112,11 @@ Public Class SearchTests
             SetField(form, "_zones", New List(Of ZoneData) From {a, b})
             SetField(form, "_allResults", New List(Of PlaceResult) From {old})
 
-            Dim btn = GetField(Of Button)(form, "btnSearchAll")
-            Assert.Empty(DismissDialogs(Sub()
-                                            ' The zone card's search cancels the search of all zones, whose end
-                                            ' leaves the button to it.
-                                            CallPrivate(form, "BtnSearchAll_Click", Nothing, EventArgs.Empty)
-                                            CallPrivate(form, "SearchSingleZone", 0)
-                                            Dim deadline = DateTime.Now.AddSeconds(30)
-                                            While Not btn.Enabled AndAlso DateTime.Now < deadline
-                                                Application.DoEvents()
-                                                Thread.Sleep(10)
-                                            End While
-                                        End Sub))
+            ' The zone card's search cancels the search of all zones, whose end leaves the button to it.
+            Search(form, Sub()
+                             CallPrivate(form, "BtnSearchAll_Click", Nothing, EventArgs.Empty)
+                             CallPrivate(form, "SearchSingleZone", 0)
+                         End Sub)
 
             Assert.NotEmpty(a.Results)
             Assert.Equal(a.Results.Concat({old}), GetField(Of List(Of PlaceResult))(form, "_allResults").OrderBy(Function(p) p.ZoneId))
