@@ -6,7 +6,7 @@ set -euo pipefail
 cd "$(dirname "$0")"
 PORT="${ZSP_PORT:-8765}"
 dotnet build stubs/OsmServer/OsmServer.vbproj -nologo -v q
-dotnet build 002_ZoneScraperZoneScraper/src/ZoneScraperZoneScraper.vbproj -nologo -v q
+dotnet build ZoneScraper/src/ZoneScraperZoneScraper.vbproj -nologo -v q
 mono stubs/OsmServer/bin/Debug/net48/OsmServer.exe "$PORT" "$@" &
 SERVER=$!
 trap 'kill $SERVER 2>/dev/null' EXIT
@@ -15,5 +15,5 @@ export MONO_IOMAP=all
 export ZSP_OVERPASS_URLS="http://127.0.0.1:$PORT/api/interpreter"
 export ZSP_NOMINATIM_URL="http://127.0.0.1:$PORT"
 export ZSP_UPDATE_URL="http://127.0.0.1:$PORT/version.json"
-APP=002_ZoneScraperZoneScraper/src/bin/Debug/net48/ZoneScraper.exe
+APP=ZoneScraper/src/bin/Debug/net48/ZoneScraper.exe
 if [ -n "${DISPLAY:-}" ]; then mono "$APP"; else xvfb-run -a -s "-ac -screen 0 1600x1000x24" mono "$APP"; fi
