@@ -23,8 +23,8 @@ Public Class ExcelExportService
             For Each zone In zones
                 ' Zones with no places get no sheet but still get a row of zeros in the
                 ' Summary.
-                Dim zamPlaces = results.Where(Function(r) r.ZoneId = zone.Id).ToList()
-                If zamPlaces.Count > 0 Then
+                Dim zonePlaces = results.Where(Function(r) r.ZoneId = zone.Id).ToList()
+                If zonePlaces.Count > 0 Then
                     ' A second zone or category whose cleaned name matches an existing sheet or
                     ' the Summary, in any letter case (as Excel compares sheet names), including
                     ' one made equal by the 31-character cut, gets no sheet of its own. Its
@@ -32,7 +32,7 @@ Public Class ExcelExportService
                     Dim sheetName = SanitizeSheetName(zone.Name)
                     ' Handle duplicate sheet names
                     If Not workbook.Worksheets.Contains(sheetName) AndAlso Not sheetName.Equals(summaryName, StringComparison.OrdinalIgnoreCase) Then
-                        WriteResultsSheet(workbook.Worksheets.Add(sheetName), zamPlaces, categories, zone.Name)
+                        WriteResultsSheet(workbook.Worksheets.Add(sheetName), zonePlaces, categories, zone.Name)
                     End If
                 End If
             Next
@@ -40,14 +40,14 @@ Public Class ExcelExportService
             ' --- One sheet per category ---
             Dim uniqueCats = results.Select(Function(r) r.Category).Distinct().OrderBy(Function(c) c).ToList()
             For Each cat In uniqueCats
-                Dim catReults = results.Where(Function(r) r.Category = cat).ToList()
-                If catReults.Count > 0 Then
+                Dim catResults = results.Where(Function(r) r.Category = cat).ToList()
+                If catResults.Count > 0 Then
                     ' The sheet is named after the first result's display text, so two keys
                     ' sharing a display text yield only one category sheet.
-                    Dim displayName = catReults.First().CategoryDisplay
+                    Dim displayName = catResults.First().CategoryDisplay
                     Dim sheetName = SanitizeSheetName(displayName)
                     If Not workbook.Worksheets.Contains(sheetName) AndAlso Not sheetName.Equals(summaryName, StringComparison.OrdinalIgnoreCase) Then
-                        WriteResultsSheet(workbook.Worksheets.Add(sheetName), catReults, categories, displayName)
+                        WriteResultsSheet(workbook.Worksheets.Add(sheetName), catResults, categories, displayName)
                     End If
                 End If
             Next
@@ -247,19 +247,19 @@ Public Class ExcelExportService
         ' --- Data: zones × categories ---
         Dim row = 4
         For Each zone In zones
-            Dim zamPlaces = results.Where(Function(r) r.ZoneId = zone.Id).ToList()
+            Dim zonePlaces = results.Where(Function(r) r.ZoneId = zone.Id).ToList()
             ws.Cell(row, 1).Value = zone.Name
             ws.Cell(row, 1).Style.Font.Bold = True
 
             For c = 0 To categories.Count - 1
-                Dim count = zamPlaces.Where(Function(r) r.Category = categories(c).CategoryKey).Count()
+                Dim count = zonePlaces.Where(Function(r) r.Category = categories(c).CategoryKey).Count()
                 ws.Cell(row, c + 2).Value = count
             Next
 
             ' The total is every place in the zone, while the category columns count only
             ' categories whose key is listed. Places in unlisted categories can make a row's
             ' cells add up to less than its total.
-            ws.Cell(row, categories.Count + 2).Value = zamPlaces.Count
+            ws.Cell(row, categories.Count + 2).Value = zonePlaces.Count
             ws.Cell(row, categories.Count + 2).Style.Font.Bold = True
             row += 1
         Next

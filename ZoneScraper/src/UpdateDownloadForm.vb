@@ -248,8 +248,8 @@ Public Class UpdateDownloadForm
                 Using response = Await http.GetAsync(_url, HttpCompletionOption.ResponseHeadersRead)
                     response.EnsureSuccessStatusCode()
 
-                    Dim clNullable = response.Content.Headers.ContentLength
-                    Dim totalMB    As Double = If(clNullable.HasValue, clNullable.Value / 1024.0 / 1024.0, 0)
+                    Dim contentLength = response.Content.Headers.ContentLength
+                    Dim totalMB    As Double = If(contentLength.HasValue, contentLength.Value / 1024.0 / 1024.0, 0)
 
                     Using stream As Stream = Await response.Content.ReadAsStreamAsync()
                         Using fileStream = New FileStream(_tempFile, FileMode.Create, FileAccess.Write, FileShare.None, 65536, True)
@@ -280,8 +280,8 @@ Public Class UpdateDownloadForm
                                     Dim secs  = (DateTime.Now - lastSample).TotalSeconds
                                     Dim speed = If(secs > 0, (totalRead - lastSampled) / secs, 0)
 
-                                    _pct = If(clNullable.HasValue AndAlso clNullable.Value > 0,
-                                              CInt(totalRead * 100L / clNullable.Value),
+                                    _pct = If(contentLength.HasValue AndAlso contentLength.Value > 0,
+                                              CInt(totalRead * 100L / contentLength.Value),
                                               0)
 
                                     _statusText = $"{totalRead / 1024.0 / 1024.0:F1} MB / {totalMB:F1} MB"
