@@ -209,10 +209,6 @@ Partial Public Class FormMain
 
 #End Region
 
-#Region "Theme Colors"
-
-#End Region
-
 #Region "Export"
 
     Private Sub BtnExport_Click(sender As Object, e As EventArgs)
@@ -509,7 +505,7 @@ Partial Public Class FormMain
 
 #End Region
 
-#Region "Detail Popup (Item 17)"
+#Region "Detail Popup"
 
     Private Sub ShowDetailPopup(p As PlaceResult)
         If p Is Nothing Then Return
@@ -608,7 +604,7 @@ Partial Public Class FormMain
 
 #End Region
 
-#Region "Category Stats (Item 19)"
+#Region "Category Stats"
 
     Private Sub BtnStats_Click(sender As Object, e As EventArgs)
         If Not CheckLicense("stats") Then Return
@@ -655,8 +651,8 @@ Partial Public Class FormMain
                         End Sub
 
             addSB(Loc.T("stats_total"), total, ColAccent)
-            addSB(Loc.T("stats_with_phone"), withPhone, Color.FromArgb(16, 185, 129))
-            addSB(Loc.T("stats_with_email"), withEmail, Color.FromArgb(99, 102, 241))
+            addSB(Loc.T("stats_with_phone"), withPhone, ColGreen)
+            addSB(Loc.T("stats_with_email"), withEmail, ColAccent)
             addSB(Loc.T("stats_with_website"), withWebsite, Color.FromArgb(245, 158, 11))
             addSB(Loc.T("stats_with_address"), withAddress, Color.FromArgb(6, 182, 212))
 

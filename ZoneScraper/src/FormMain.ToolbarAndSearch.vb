@@ -1,4 +1,3 @@
-Imports ZoneScraper.Models
 Imports System.Net.Http
 Imports System.Text
 Imports Microsoft.Data.Sqlite
@@ -134,7 +133,7 @@ Partial Public Class FormMain
         Return value
     End Function
 
-    ' ========== PLAN + SEARCH ==========
+    ' ========== SEARCH ==========
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
         MyBase.OnFormClosing(e)
         ' Each cleanup step swallows its own errors, so a failure in one still lets the search
@@ -201,7 +200,7 @@ Partial Public Class FormMain
 
                 If results.Where(Function(p) Not String.IsNullOrEmpty(p.Website)).Count() > 0 Then
                     ShowLoading(True, Loc.TF("enriching_contacts", zone.Name))
-                    Await _enrichmentService.EnrichContactsAsync(results, token, Sub(done, total2) ShowLoading(True, Loc.TF("enriching_progress", done, total2)))
+                    Await _enrichmentService.EnrichContactsAsync(results, token, Sub(done, total) ShowLoading(True, Loc.TF("enriching_progress", done, total)))
                 End If
 
                 ' Zone fields are stamped before saving. Duplicate removal finds a result's zone
@@ -281,7 +280,7 @@ Partial Public Class FormMain
 
             If results.Where(Function(p) Not String.IsNullOrEmpty(p.Website)).Count() > 0 Then
                 ShowLoading(True, Loc.TF("enriching_contacts", zone.Name))
-                Await _enrichmentService.EnrichContactsAsync(results, token, Sub(done, total2) ShowLoading(True, Loc.TF("enriching_progress", done, total2)))
+                Await _enrichmentService.EnrichContactsAsync(results, token, Sub(done, total) ShowLoading(True, Loc.TF("enriching_progress", done, total)))
             End If
 
             For Each result In results

@@ -85,7 +85,7 @@ Partial Public Class FormMain
                 coords = coords.Replace("\", "\\").Replace("'", "\'")
                 ' A raw line break inside a single-quoted JavaScript literal is a syntax error, so
                 ' every CR and LF is dropped.
-                coords = coords.Replace(ChrW(13) & ChrW(10), "").Replace(Chr(10), "").Replace(Chr(13), "")
+                coords = coords.Replace(vbCrLf, "").Replace(vbLf, "").Replace(vbCr, "")
                 ExecuteJS("applyGeoJsonToZone(" & _drawingZoneIndex.ToString() & ", '" & coords & "')")
                 UpdateStatus(Loc.TF("zone_loaded", cityName))
             End Using

@@ -155,8 +155,8 @@ Partial Public Class FormMain
         ' FormMain
         ' 
         Me.Text = "Zone Scraper Pro"
-        Dim _wa = Screen.PrimaryScreen.WorkingArea
-        Me.Size = New Size(Math.Min(1700, _wa.Width - 50), Math.Min(1000, _wa.Height - 50))
+        Dim workArea = Screen.PrimaryScreen.WorkingArea
+        Me.Size = New Size(Math.Min(1700, workArea.Width - 50), Math.Min(1000, workArea.Height - 50))
         Me.MinimumSize = New Size(1100, 700)
         Me.StartPosition = FormStartPosition.CenterScreen
         Me.BackColor = ColBg
@@ -299,7 +299,7 @@ Partial Public Class FormMain
         Me.Controls.Add(pnlSidebar)
         Me.Controls.Add(pnlTopBar)
 
-        Dim btnToggleSidebar As New Button With {.Size = New Size(20, 60), .FlatStyle = FlatStyle.Flat, .BackColor = ColCard, .ForeColor = ColMuted, .Font = New Font("Segoe UI", 9, FontStyle.Bold), .Cursor = Cursors.Hand, .Text = "◀"c.ToString(), .Anchor = AnchorStyles.Left Or AnchorStyles.Top}
+        Dim btnToggleSidebar As New Button With {.Size = New Size(20, 60), .FlatStyle = FlatStyle.Flat, .BackColor = ColCard, .ForeColor = ColMuted, .Font = New Font("Segoe UI", 9, FontStyle.Bold), .Cursor = Cursors.Hand, .Text = "◀", .Anchor = AnchorStyles.Left Or AnchorStyles.Top}
         btnToggleSidebar.FlatAppearance.BorderSize = 0
         ' These locals are captured by the click lambda and outlive SetupUI. The full width is
         ' read once, 350 here, and restored on each expand.
